@@ -62,8 +62,7 @@ Public Class T3DExporter
 
         Select Case .Type
           Case EPropertyType.ArrayProperty, EPropertyType.VectorProperty, _
-            EPropertyType.RotatorProperty, EPropertyType.QuaternionProperty, _
-            EPropertyType.BioSizeProperty
+            EPropertyType.RotatorProperty
             Builder.Append(";" + Name + "=(" + .Type.ToString() + ") ")
             Builder.AppendLine(Utils.BytesToHex(.RawValue))
 
@@ -78,9 +77,9 @@ Public Class T3DExporter
               Select Case .Type
                 Case EPropertyType.ByteProperty
                   Builder.AppendLine(op.IntValue)
-                Case EPropertyType.IntProperty
+                Case EPropertyType.IntegerProperty
                   Builder.AppendLine(op.IntValue)
-                Case EPropertyType.BoolProperty
+                Case EPropertyType.BooleanProperty
                   Builder.AppendLine(If(op.IntValue, "True", "False"))
                 Case EPropertyType.FloatProperty
                   Builder.AppendLine(Utils.NumToStr(op.FloatValue))
@@ -88,8 +87,6 @@ Public Class T3DExporter
                   Builder.Append(Chr(34))
                   Builder.Append(op.StringValue)
                   Builder.AppendLine(Chr(34))
-                Case EPropertyType.StringRefProperty
-                  Builder.AppendLine(Package.GetName(op.IntValue))
                 Case EPropertyType.ObjectProperty
                   Builder.AppendLine(Package.GetFullObjectName(op.IntValue, True))
                 Case EPropertyType.StructProperty

@@ -28,7 +28,7 @@ Public Module Textures
     End Function
 
     Public Sub SetPalette(ByVal obj As PackageClasses.ExportTableItem, ByVal pal() As Color)
-        obj.ObjectFlags = obj.ObjectFlags And Not PackageClasses.EObjectFlags.HasStack
+        obj.ObjectFlags = obj.ObjectFlags And Not PackageClasses.EObjectFlags.RF_HasStack
         obj.Data.Clear()
 
         obj.Data.W.WriteCompact(obj.Pkg.AddName("None"))
@@ -169,7 +169,7 @@ Public Module Textures
                 For h = 0 To ah - 1
                     For w = 0 To aw - 1
                         c = colors(CInt((colorints >> ((h * 4 + w) * 2)) And 3))
-                        c = Color.FromArgb(CInt(((alphabits >> (h * 4 + w) * 4) And 15) * 17.0), c.R, c.G, c.B)
+                        c = Color.FromArgb(CInt(((alphabits >> (h * 4 + w) * 4) And 15UL) * 17.0), c.R, c.G, c.B)
 
                         fp.SetPixel(col * 4 + w, row * 4 + h, c)
                     Next
@@ -306,7 +306,7 @@ Public Module Textures
     End Function
 
     Sub SetTexture(ByVal obj As PackageClasses.ExportTableItem, ByVal tex As Texture)
-        obj.ObjectFlags = obj.ObjectFlags And Not PackageClasses.EObjectFlags.HasStack
+        obj.ObjectFlags = obj.ObjectFlags And Not PackageClasses.EObjectFlags.RF_HasStack
         obj.Data.Clear()
         obj.Data.W.WriteProperties(tex.Props)
 

@@ -182,7 +182,7 @@ Public Class StaticMesh
     End Sub
 
     Public Function ToT3D() As String
-        Dim sb As New Text.StringBuilder
+        Dim sb As New System.Text.StringBuilder
         sb.AppendLine("Begin StaticMesh Name=" & Name)
         sb.Append("    Version=2.000000")
         sb.Append(" BoundingBox.Min.X=" & NumToStr(PrimitiveBoundingBox.Min.X))

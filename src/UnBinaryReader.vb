@@ -216,7 +216,7 @@ Public Class UnBinaryReader : Inherits BinaryReader
 
             Select Case valueType
                 Case EPropertyType.ByteProperty : prop.IntValue = ReadByte()
-                Case EPropertyType.IntProperty : prop.IntValue = ReadInt32()
+                Case EPropertyType.IntegerProperty : prop.IntValue = ReadInt32()
                 Case EPropertyType.BooleanProperty : prop.IntValue = CInt(isArray)
                 Case EPropertyType.FloatProperty : prop.FloatValue = ReadSingle()
                 Case EPropertyType.ObjectProperty : prop.IntValue = ReadCompact()

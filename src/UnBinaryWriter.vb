@@ -133,7 +133,7 @@ Public Class UnBinaryWriter : Inherits BinaryWriter
                     propSize = 0
                 Case EPropertyType.ByteProperty
                     propSize = 1
-                Case EPropertyType.IntProperty, EPropertyType.FloatProperty
+                Case EPropertyType.IntegerProperty, EPropertyType.FloatProperty
                     propSize = 4
                 Case EPropertyType.ClassProperty, EPropertyType.ObjectProperty
                     propSize = LengthOfCompact(prop.IntValue)
@@ -192,7 +192,7 @@ Public Class UnBinaryWriter : Inherits BinaryWriter
 
             Select Case prop.Type
                 Case EPropertyType.ByteProperty : WriteByte(prop.IntValue)
-                Case EPropertyType.IntProperty : WriteInt32(prop.IntValue)
+                Case EPropertyType.IntegerProperty : WriteInt32(prop.IntValue)
                 Case EPropertyType.BooleanProperty
                     ' Nothing to write
                 Case EPropertyType.FloatProperty : WriteSingle(prop.FloatValue)
