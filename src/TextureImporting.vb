@@ -414,7 +414,7 @@ termSearch:
                 pal.Entries(i) = Color.FromArgb(c.B, c.G, c.R)
             Next
             paletteBmp.Palette = pal
-            paletteBmp.Save(Utils.InMyDir("Bright\_pal.bmp"), Imaging.ImageFormat.Bmp)
+            paletteBmp.Save(Utils.InMyDir(IO.Path.Combine("Bright", "_pal.bmp")), Imaging.ImageFormat.Bmp)
         End If
         ' The list entries are replaced in place with 24-bit magenta-keyed copies.
         If masked Then
