@@ -417,18 +417,25 @@ Public Module PackageClasses
                 Dim obj As Integer = -objRef - 1
                 Dim objname As String = Me.ImportTable(obj).ObjectNameStr
                 Dim pkg As Integer = -Me.ImportTable(obj).Package - 1
-                Dim pkgname As String = Me.ImportTable(pkg).ObjectNameStr
 
-                Dim pkgpkg As Integer = -Me.ImportTable(pkg).Package - 1
-                Dim pkgpkgname As String = ""
-                If (pkgpkg <> -1) Then
-                    pkgpkgname = Me.ImportTable(pkgpkg).ObjectNameStr
-                End If
-
-                If pkgpkgname = "" Then
-                    name = pkgname + "." + objname
+                ' As with the outer's outer below, -1 means no outer package: a top-level
+                ' import's full name is its own name.
+                If (pkg = -1) Then
+                    name = objname
                 Else
-                    name = pkgpkgname + "." + pkgname + "." + objname
+                    Dim pkgname As String = Me.ImportTable(pkg).ObjectNameStr
+
+                    Dim pkgpkg As Integer = -Me.ImportTable(pkg).Package - 1
+                    Dim pkgpkgname As String = ""
+                    If (pkgpkg <> -1) Then
+                        pkgpkgname = Me.ImportTable(pkgpkg).ObjectNameStr
+                    End If
+
+                    If pkgpkgname = "" Then
+                        name = pkgname + "." + objname
+                    Else
+                        name = pkgpkgname + "." + pkgname + "." + objname
+                    End If
                 End If
 
                 classname = Me.ImportTable(obj).ClassNameStr

@@ -167,6 +167,23 @@ Public Class PackageTests
     End Sub
 
     <Fact>
+    Public Sub ImportsWithoutOuterPackageHaveFullNames()
+        Dim pkg As Package = NewPackage()
+        Dim deep As Integer = pkg.AddImport("Core", "Package", "Engine", "Base")
+        Dim obj As Integer = pkg.AddImport("Core", "Class", "Base", "Obj")
+        pkg.AddExport("Inner", "Actor", "Engine")
+
+        Assert.Equal("Package'Core'", pkg.GetFullObjectName(-1, True))
+        Assert.Equal("Class'Engine.Actor'", pkg.GetFullObjectName(-3, True))
+        Assert.Equal("Class'Engine.Base.Obj'", pkg.GetFullObjectName(obj, True))
+        Assert.Equal("Engine.Inner", pkg.GetFullObjectName(1, False))
+        Assert.Equal(-3, pkg.FindObjectLong("Engine.Actor"))
+        Assert.Equal(deep, pkg.FindObjectLong("engine.base"))
+        Assert.Equal(1, pkg.FindObjectLong("Engine.Inner"))
+        Assert.Equal(0, pkg.FindObjectLong("Core.Actor"))
+    End Sub
+
+    <Fact>
     Public Sub CompactIntegersKeepTheirValueAndLength()
         Dim pkg As New Package()
         For Each value As Integer In {0, 63, -63, 64, 8191, 8192, &HFFFFF, &H100000, &H7FFFFFF, &H8000000, Integer.MaxValue, -Integer.MaxValue}
