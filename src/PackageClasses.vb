@@ -1017,10 +1017,11 @@ Public Module PackageClasses
                     Return If(p.IntValue <> 0, "True", "False")
                 Case EPropertyType.FloatProperty
                     Return Utils.NumToStr(p.FloatValue)
-                Case EPropertyType.ObjectProperty
+                Case EPropertyType.ObjectProperty, EPropertyType.ClassProperty
                     Return Pkg.GetFullObjectName(p.IntValue, True)
+                ' ReadProperties keeps a name's text in StringValue.
                 Case EPropertyType.NameProperty
-                    Return Me.Pkg.GetName(p.IntValue)
+                    Return p.StringValue
                 Case EPropertyType.StringProperty, EPropertyType.StrProperty
                     Return """" & p.StringValue & """"
                 Case EPropertyType.StructProperty
@@ -1210,6 +1211,7 @@ Public Module PackageClasses
             Dim i As Integer = Me.FindProp([var])
             If i <> -1 Then
                 Dim br As New BinaryBuffer(Me.Props(i).RawValue, False)
+                br.R.Pkg = Pkg
                 Dim p As PointRegion
                 p.Zone = br.R.ReadCompact()
                 p.iLeaf = br.R.ReadInt32()

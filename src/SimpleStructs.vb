@@ -97,6 +97,7 @@ Public Module SimpleStructs
     ''' </summary>
     Public Function Parse(rawData As Byte(), structInfo As StructInfo, pkg As PackageClasses.Package) As String
         Dim reader As New UnBinaryReader(New IO.MemoryStream(rawData))
+        reader.Pkg = pkg
         Dim sb As New System.Text.StringBuilder
         For Each token As StructFormatToken In structInfo.Format
             If token.IsText Then

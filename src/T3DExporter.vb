@@ -87,7 +87,7 @@ Public Class T3DExporter
                   Builder.Append(Chr(34))
                   Builder.Append(op.StringValue)
                   Builder.AppendLine(Chr(34))
-                Case EPropertyType.ObjectProperty
+                Case EPropertyType.ObjectProperty, EPropertyType.ClassProperty
                   Builder.AppendLine(Package.GetFullObjectName(op.IntValue, True))
                 Case EPropertyType.StructProperty
                   ' unknown struct conversion

@@ -137,10 +137,12 @@ Public Class UnBinaryWriter : Inherits BinaryWriter
                     propSize = 4
                 Case EPropertyType.ClassProperty, EPropertyType.ObjectProperty
                     propSize = LengthOfCompact(prop.IntValue)
+                ' Both texts are written with their zero terminator, which ReadProperties reads as
+                ' part of the size (names) or of the length (strings).
                 Case EPropertyType.NameProperty
-                    propSize = prop.StringValue.Length
+                    propSize = prop.StringValue.Length + 1
                 Case EPropertyType.StringProperty
-                    propSize = LengthOfCompact(prop.StringValue.Length) + prop.StringValue.Length
+                    propSize = LengthOfCompact(prop.StringValue.Length + 1) + prop.StringValue.Length + 1
                 Case Else
                     propSize = prop.RawValue.GetLength(0)
             End Select
@@ -198,7 +200,7 @@ Public Class UnBinaryWriter : Inherits BinaryWriter
                 Case EPropertyType.FloatProperty : WriteSingle(prop.FloatValue)
                 Case EPropertyType.ObjectProperty, EPropertyType.ClassProperty : WriteCompact(prop.IntValue)
                 Case EPropertyType.StringProperty
-                    WriteCompact(prop.StringValue.Length)
+                    WriteCompact(prop.StringValue.Length + 1)
                     WriteZString(prop.StringValue)
                 Case EPropertyType.NameProperty : WriteZString(prop.StringValue)
                 Case Else : Write(prop.RawValue)
