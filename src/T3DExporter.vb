@@ -13,6 +13,12 @@ Public Class T3DExporter
     For i As Integer = 0 To SimpleStructs.TypicalStructs.GetUpperBound(0)
       KnownStructs.Add(New SimpleStructs.StructInfo(SimpleStructs.TypicalStructs(i)))
     Next
+    For i As Integer = 0 To SimpleEnums.TypicalEnums.GetUpperBound(0)
+      KnownEnums.Add(New SimpleEnums.EnumInfo(SimpleEnums.TypicalEnums(i)))
+    Next
+    For i As Integer = 0 To SimpleEnums.TypicalEnumVars.GetUpperBound(0)
+      KnownEnumVars.Add(New SimpleEnums.EnumVarInfo(SimpleEnums.TypicalEnumVars(i)))
+    Next
   End Sub
 
   Public Sub GetEnums(ByVal pkg As Package)
@@ -62,7 +68,8 @@ Public Class T3DExporter
 
         Select Case .Type
           Case EPropertyType.ArrayProperty, EPropertyType.VectorProperty, _
-            EPropertyType.RotatorProperty
+            EPropertyType.RotatorProperty, EPropertyType.StrProperty, _
+            EPropertyType.MapProperty, EPropertyType.FixedArrayProperty
             Builder.Append(";" + Name + "=(" + .Type.ToString() + ") ")
             Builder.AppendLine(Utils.BytesToHex(.RawValue))
 
@@ -76,7 +83,7 @@ Public Class T3DExporter
 
               Select Case .Type
                 Case EPropertyType.ByteProperty
-                  Builder.AppendLine(op.IntValue)
+                  Builder.AppendLine(EnumValueName(Name, op.IntValue))
                 Case EPropertyType.IntegerProperty
                   Builder.AppendLine(op.IntValue)
                 Case EPropertyType.BooleanProperty
@@ -90,7 +97,7 @@ Public Class T3DExporter
                 Case EPropertyType.ObjectProperty, EPropertyType.ClassProperty
                   Builder.AppendLine(Package.GetFullObjectName(op.IntValue, True))
                 Case EPropertyType.StructProperty
-                  ' unknown struct conversion
+                  Builder.AppendLine(SimpleStructs.Parse(.RawValue, SI, Package))
               End Select
             End If
         End Select
@@ -98,6 +105,21 @@ Public Class T3DExporter
     Next
 
     Return Builder.ToString
+  End Function
+
+  ''' <summary>
+  ''' A byte property whose name is a known enum var shows its enum's value name; any other byte,
+  ''' or a value the enum has no name for, shows its number.
+  ''' </summary>
+  Private Function EnumValueName(ByVal varName As String, ByVal value As Integer) As String
+    For Each EV As SimpleEnums.EnumVarInfo In KnownEnumVars
+      If Utils.StrEq(EV.VarName, varName) Then
+        For Each EI As SimpleEnums.EnumInfo In KnownEnums
+          If Utils.StrEq(EI.Name, EV.EnumName) AndAlso value < EI.Values.Length Then Return EI.Values(value)
+        Next
+      End If
+    Next
+    Return value
   End Function
 
 End Class

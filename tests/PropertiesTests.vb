@@ -13,11 +13,10 @@ Public Class PropertiesTests
     End Function
 
     ''' <summary>
-    ''' One property of each type that WriteProperties handles, written into an export of a
-    ''' package that is saved and reopened; returns the properties read back.
+    ''' One property of each type that WriteProperties handles, the structs that T3D knows among
+    ''' them; Owner and Region refer to the package's first export, Zone1.
     ''' </summary>
-    Private Shared Function WrittenAndReadBack(ByRef written As Properties) As Properties
-        Dim pkg As Package = NewPackage()
+    Private Shared Function OneOfEach(ByVal pkg As Package) As Properties
         Dim zone As Integer = pkg.AddExport("Zone1", "Actor")
         Dim props As New Properties With {.Pkg = pkg}
         props.SetProp("Health", EPropertyType.IntegerProperty, 100)
@@ -37,6 +36,16 @@ Public Class PropertiesTests
                                                     End Sub)
         AddStruct(props, "Rotation", "Rotator", Sub(w) w.Write(New Byte() {1, 0, 0, 0, 2, 0, 0, 0, 3, 0, 0, 0}))
         AddStruct(props, "Tint", "Color", Sub(w) w.Write(New Byte() {1, 2, 3, 4}))
+        Return props
+    End Function
+
+    ''' <summary>
+    ''' OneOfEach with arrays, written into an export of a package that is saved and reopened;
+    ''' returns the properties read back.
+    ''' </summary>
+    Private Shared Function WrittenAndReadBack(ByRef written As Properties) As Properties
+        Dim pkg As Package = NewPackage()
+        Dim props As Properties = OneOfEach(pkg)
         For Each index As Integer In {0, 5, 200, 70000}
             AddProp(props, "Items", EPropertyType.IntegerProperty, index).IntValue = index + 1
             AddStruct(props, "Path", "Vector", Sub(w) w.WriteVector(New Vector(index, 0, 0)), index)
@@ -104,6 +113,40 @@ Public Class PropertiesTests
         Assert.Equal(New PointRegion(), back.GetPointRegion("Missing"))
         Assert.Equal("(Zone=Actor'Zone1',iLeaf=5,ZoneNumber=2)",
                      SimpleStructs.Parse(back.Props(10).RawValue, New SimpleStructs.StructInfo(SimpleStructs.TypicalStructs(4)), back.Pkg))
+    End Sub
+
+    <Fact>
+    Public Sub PropertiesBecomeT3DLines()
+        Dim pkg As Package = NewPackage()
+        Dim props As Properties = OneOfEach(pkg)
+        AddStruct(props, "Odd", "Mystery", Sub(w) w.Write(New Byte() {1, 2}))
+        props.SetProp("Physics", EPropertyType.ByteProperty, 2)
+        props.SetProp("DrawType", EPropertyType.ByteProperty, 99)
+        AddProp(props, "Blob", EPropertyType.ArrayProperty).RawValue = {1, 2}
+        Dim exporter As New T3DExporter(pkg)
+
+        Assert.Equal(String.Join(Environment.NewLine, "Health=100", "Speed=2.500000", "bHidden=True", "Owner=Actor'Zone1'", "MyClass=Class'Engine.Actor'",
+                                 "Tag=""Hello""", "Msg=""World""", "After=7", "Skill=3", "Location=(X=1.000000,Y=2.000000,Z=3.000000)",
+                                 "Region=(Zone=Actor'Zone1',iLeaf=5,ZoneNumber=2)", "Rotation=(Pitch=1,Yaw=2,Roll=3)", "Tint=(R=1,G=2,B=3,A=4)",
+                                 ";Odd=(struct Mystery) 01 02", "Physics=PHYS_Falling", "DrawType=99", ";Blob=(ArrayProperty) 01 02", ""),
+                     exporter.PropertiesToT3D(props.Props))
+
+        ' The package's own enum EMood (Calm, Angry) and the byte property Mood that uses it.
+        Dim moodEnum As Integer = pkg.AddExport("EMood", "Enum")
+        With pkg.ExportTable(moodEnum - 1).Data.W
+            .Write(New Byte() {0, 0, 0, 0, 2})
+            .WriteCompact(pkg.AddName("MOOD_Calm"))
+            .WriteCompact(pkg.AddName("MOOD_Angry"))
+        End With
+        With pkg.ExportTable(pkg.AddExport("Mood", "ByteProperty") - 1).Data.W
+            .Write(New Byte(11) {})
+            .WriteCompact(0)
+            .WriteCompact(moodEnum)
+        End With
+        exporter.GetEnums(Reopen(pkg))
+        Dim mood As New Properties With {.Pkg = pkg}
+        mood.SetProp("Mood", EPropertyType.ByteProperty, 1)
+        Assert.Equal("Mood=MOOD_Angry" & Environment.NewLine, exporter.PropertiesToT3D(mood.Props))
     End Sub
 
     <Fact>
