@@ -166,4 +166,42 @@ Public Class PropertiesTests
 
         Assert.Equal("Health=7" & Environment.NewLine & "Speed=2.500000" & Environment.NewLine & "Scale=0.500000", Reopen(pkg).ExportTable(0).GetProperties().ToString())
     End Sub
+
+    <Fact>
+    Public Sub PropertiesAreWrittenInTheInfoByteLayout()
+        Dim pkg As Package = NewPackage()
+        Dim obj As ExportTableItem = pkg.ExportTable(pkg.AddExport("Thing", "Actor") - 1)
+        Dim props As New Properties With {.Pkg = pkg}
+        props.SetProp("Health", EPropertyType.IntegerProperty, 100)
+        AddProp(props, "Items", EPropertyType.IntegerProperty, 200).IntValue = 5
+        AddProp(props, "Items", EPropertyType.IntegerProperty, 70000).IntValue = 6
+        props.SetProp("bHidden", EPropertyType.BooleanProperty, 1)
+        AddStruct(props, "Location", "Vector", Sub(w) w.WriteVector(New Vector(1, 0, 0)))
+
+        obj.Data.W.WriteProperties(props)
+
+        ' Info byte: type in bits 0-3, size code in bits 4-6, array flag (a boolean's value) in bit 7.
+        Dim name = Function(n As String) CByte(pkg.FindName(n))
+        Assert.Equal(New Byte() {name("Health"), &H22, 100, 0, 0, 0,
+                                 name("Items"), &HA2, &H80, &HC8, 5, 0, 0, 0,
+                                 name("Items"), &HA2, &HC0, &H1, &H11, &H70, 6, 0, 0, 0,
+                                 name("bHidden"), &HD3, 0,
+                                 name("Location"), &H3A, name("Vector"), 0, 0, &H80, &H3F, 0, 0, 0, 0, 0, 0, 0, 0,
+                                 name("None")}, obj.Data.ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub StructAndEnumDefinitionsParse()
+        Dim info As New SimpleStructs.StructInfo(" Pair   (A=<Byte>,S=<ESheerAxis>) ")
+
+        Assert.Equal("Pair", info.Name)
+        Assert.Equal({"(A=", ",S=", ")"}, info.Format.Where(Function(t) t.IsText).Select(Function(t) t.Text))
+        Assert.Equal("(A=7,S=SHEER_XZ)", SimpleStructs.Parse({7, 2, 99}, info, New Package()))
+        For Each bad As String In {"NoSpace", "X (<float>>)", "X (<<float>)", "X (<double>)"}
+            Assert.Throws(Of Exception)(Function() New SimpleStructs.StructInfo(bad))
+        Next
+        Assert.Equal({"SHEER_None", "SHEER_XY"}, New SimpleEnums.EnumInfo("ESheerAxis SHEER_None  SHEER_XY").Values)
+        Dim var As New SimpleEnums.EnumVarInfo("EPhysics  Physics")
+        Assert.Equal({"EPhysics", "Physics"}, {var.EnumName, var.VarName})
+    End Sub
 End Class

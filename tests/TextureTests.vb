@@ -130,4 +130,21 @@ Public Class TextureTests
         Assert.Equal("P8 texture without palette.", Assert.Throws(Of Exception)(Function() back.ToBitmap()).Message)
         Assert.Throws(Of Exception)(Function() GetPalette(re.ExportTable(1)))
     End Sub
+
+    <Fact>
+    Public Sub CompressedMipsServeWhenTheBaseHasNoData()
+        ' From version 70 on, format 6 means the base mips hold no data.
+        Dim pkg As Package = NewPackage(128)
+        Dim tex As New Texture(pkg, 2, 1, ETextureFormat.TEXF_DXT3)
+        tex.Props.SetProp("bHasComp", EPropertyType.BooleanProperty, 1)
+        tex.Props.SetProp("CompFormat", EPropertyType.ByteProperty, ETextureFormat2k4.TEXF_RGBA8)
+        tex.CompMipMaps.Add(New MipMap With {.Width = 2, .Height = 1, .Data = {1, 2, 3, 4, 5, 6, 7, 8}})
+        SetTexture(pkg.ExportTable(pkg.AddExport("Wall", "Texture") - 1), tex)
+
+        Dim back As Texture = Textures.GetTexture(Reopen(pkg).ExportTable(0))
+
+        Assert.Equal("RGBA8", back.FormatName)
+        Assert.Empty(back.MipMaps)
+        Assert.Equal(Color.FromArgb(8, 7, 6, 5), back.ToBitmap().GetPixel(1, 0))
+    End Sub
 End Class
