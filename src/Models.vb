@@ -101,9 +101,9 @@ Public Module Models
         Dim has_nan As Boolean = Single.IsNaN(originpt.X) Or _
                         Single.IsNaN(originpt.Y) Or _
                         Single.IsNaN(originpt.Z) Or _
-                        Single.IsNaN(uvplane_t2.X) Or _
-                        Single.IsNaN(uvplane_t2.Y) Or _
-                        Single.IsNaN(uvplane_t2.Z) Or _
+                        Single.IsNaN(uvplane_t1.X) Or _
+                        Single.IsNaN(uvplane_t1.Y) Or _
+                        Single.IsNaN(uvplane_t1.Z) Or _
                         Single.IsNaN(uvplane_t2.X) Or _
                         Single.IsNaN(uvplane_t2.Y) Or _
                         Single.IsNaN(uvplane_t2.Z)
@@ -880,7 +880,7 @@ Public Module Models
         W.WriteCompact(mdl.Polys)
 
         ' Light maps and light bits are always written, as in the layout read for versions below
-        ' 128.
+        ' 128. A model read from version 128 on has no light bits (Nothing) and writes none.
         W.WriteCompact(mdl.LightMaps.Count)
         For Each ThisLightMap As LightMap In mdl.LightMaps
             W.Write(ThisLightMap.DataOffset)
@@ -891,8 +891,9 @@ Public Module Models
             W.Write(ThisLightMap.VScale)
             W.Write(ThisLightMap.iLightActors)
         Next
-        W.WriteCompact(mdl.LightBits.Length)
-        W.Write(mdl.LightBits)
+        Dim LightBits As Byte() = If(mdl.LightBits, New Byte() {})
+        W.WriteCompact(LightBits.Length)
+        W.Write(LightBits)
 
         W.WriteCompact(mdl.Bounds.Count)
         For Each Bound As BoundingBox In mdl.Bounds

@@ -42,6 +42,7 @@ Public Module PackageClasses
             Me.Signature = reader.ReadInt32()
 
             If (Me.Signature <> &H9E2A83C1) Then
+                reader.Close()
                 Throw New Exception("Not an Unreal file.")
             End If
 
@@ -262,7 +263,7 @@ Public Module PackageClasses
 
             ' If the header now runs past where the first object's data used to start, that data
             ' cannot go back in place without overwriting the header, so it is moved to the end.
-            If ((Me.ExportTable(0).OriginalOffset <> 0) And (writer.BaseStream.Position > Me.ExportTable(0).OriginalOffset)) Then
+            If (Me.ExportTable.Count > 0) AndAlso ((Me.ExportTable(0).OriginalOffset <> 0) And (writer.BaseStream.Position > Me.ExportTable(0).OriginalOffset)) Then
                 storages(0) = True
             End If
 
@@ -384,6 +385,8 @@ Public Module PackageClasses
                 Dim obj As Integer = -objRef - 1
                 Dim pkg, pkgpkg As Integer
                 pkg = -Me.ImportTable(obj).Package - 1
+                ' A top-level import has no outer package (-1) and is its own package.
+                If (pkg = -1) Then Return Me.ImportTable(obj).ObjectNameStr
                 Dim name As String = Me.ImportTable(pkg).ObjectNameStr
                 pkgpkg = -Me.ImportTable(pkg).Package - 1
                 Dim pkgpkgname As String = ""

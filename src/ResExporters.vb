@@ -273,7 +273,9 @@ Public Module ResExporters
         ' Animation Sequence
         Buff.Position += 25        ' same as first
         Buff.Position += GSize    ' bounding box (float x 6), radius (float x 1), mesh origin (float x 3)
-        Buff.Position += 4        ' Unknown new value
+        If HasNewGroupingData Then
+            Buff.Position += 4    ' Unknown new value
+        End If
 
         ' Animation Frames
         FramesCount = R.ReadCompact()
@@ -425,7 +427,9 @@ Public Module ResExporters
         ' Animation Sequence
         Buff.Position += 25        ' same as first
         Buff.Position += GSize      ' bounding box (float x 6), radius (float x 1), mesh origin (float x 3)
-        Buff.Position += 4       ' Unknown new value
+        If HasNewGroupingData Then
+            Buff.Position += 4    ' Unknown new value
+        End If
 
         ' Animation Frames
         FramesCount = R.ReadCompact()

@@ -28,7 +28,7 @@ Public Module SimpleEnums
             Dim parsed As String() = definition.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
             Name = parsed(0)
             ' Values gets one slot per token after the name; a lone name gives an empty array.
-            ' Example: the ESheerAxis line has 7 tokens, so there are 6 values and SHEER_None is
+            ' Example: the ESheerAxis line has 8 tokens, so there are 7 values and SHEER_None is
             ' 0.
             ReDim Values(parsed.GetUpperBound(0) - 1)
             For e As Integer = 0 To Values.GetUpperBound(0)

@@ -76,7 +76,7 @@ Public Module SimpleStructs
     Public TypicalStructs As String() = New String() {"Vector      (X=<float>,Y=<float>,Z=<float>)", _
                                                       "Color       (R=<byte>,G=<byte>,B=<byte>,A=<byte>)", _
                                                       "Rotator     (Pitch=<int>,Yaw=<int>,Roll=<int>)", _
-                                                      "Scale       (Scale=(X=<float>,Y=<float>,Z=<float>),SheerRate=<float>,SheerAxis=<byte>)", _
+                                                      "Scale       (Scale=(X=<float>,Y=<float>,Z=<float>),SheerRate=<float>,SheerAxis=<esheeraxis>)", _
                                                       "PointRegion (Zone=<object>,iLeaf=<int>,ZoneNumber=<byte>)", _
                                                       "Coords      (Origin=(X=<float>,Y=<float>,Z=<float>),XAxis=(X=<float>,Y=<float>,Z=<float>),YAxis=(X=<float>,Y=<float>,Z=<float>),ZAxis=(X=<float>,Y=<float>,Z=<float>))"}
     Public Enum StructVarType
@@ -115,7 +115,7 @@ Public Module SimpleStructs
                     Case StructVarType.T_Object
                         o = pkg.GetFullObjectName(reader.ReadCompact, True)
                     Case StructVarType.T_ESheerAxis
-                        ' A byte of 6 or more is past the end of Values and throws.
+                        ' A byte of 7 or more is past the end of Values and throws.
                         o = ESheerAxisInfo.Values(reader.ReadByte)
                 End Select
                 sb.Append(o)

@@ -110,7 +110,7 @@ Public Module TextureImporting
         Dim mid As UInt32
         Dim total As Integer
         ' The search ends when exactly 256 buckets reach the threshold or the range collapses to
-        ' one step.
+        ' one step; on a collapse the threshold moves up one, to the end with 256 or fewer.
         Do
             mid = (low + highNum) \ 2
             'count up
@@ -124,7 +124,7 @@ Public Module TextureImporting
             Next
             'Gotcha!
             If total = 256 Or (highNum - low) <= 1 Then
-                mid += 1
+                If total <> 256 Then mid += 1
                 Exit Do
                 'Need to drop leastColored
             ElseIf total < 256 Then
@@ -469,7 +469,7 @@ termSearch:
         Dim bw As New System.IO.BinaryWriter(New System.IO.FileStream(file, IO.FileMode.Create))
         bw.Write(CByte(&H42))
         bw.Write(CByte(&H4D))
-        bw.Write((bmp.Height * ((bmp.Width * 3) + ((bmp.Width * 3) Mod 4))) + 54)
+        bw.Write((bmp.Height * ((bmp.Width * 3) + (bmp.Width Mod 4))) + 54)
         bw.Write(CInt(0))
         bw.Write(CInt(54))
         bw.Write(CInt(40))
@@ -495,7 +495,7 @@ termSearch:
             Next
             ' Rows of 3-byte pixels need width Mod 4 pad bytes to reach a 4-byte boundary. For
             ' example, width 5 gives 15 bytes plus 1 pad.
-            bw.BaseStream.Position += bmp.Width Mod 4
+            bw.Write(New Byte((bmp.Width Mod 4) - 1) {})
         Next
         fp.Unlock(False)
         bw.Close()

@@ -422,7 +422,8 @@ Public Module Textures
         Public Sub New(ByVal targetPkg As PackageClasses.Package, ByVal width As Integer, ByVal height As Integer, ByVal texFormat As ETextureFormat)
             Pkg = targetPkg
             Props.Pkg = targetPkg
-            AddByteProp(Props, "Format", texFormat)
+            ' From version 70 on, Format holds an ETextureFormat2k4 code, one higher from DXT3 on.
+            AddByteProp(Props, "Format", If(targetPkg.PackageVersion > 69, [Enum].Parse(GetType(ETextureFormat2k4), texFormat.ToString()), texFormat))
             AddIntProp(Props, "UBits", CInt(Math.Log(width, 2)))
             AddIntProp(Props, "VBits", CInt(Math.Log(height, 2)))
             AddIntProp(Props, "USize", width)

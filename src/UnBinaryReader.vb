@@ -120,7 +120,7 @@ Public Class UnBinaryReader : Inherits BinaryReader
         For i As Integer = 0 To lengthChars - 1
             Dim c As UInt16 = ReadUInt16()
             If c <> 0 Then
-                str.Append(Char.ConvertFromUtf32(c))
+                str.Append(ChrW(c))
             Else
                 BaseStream.Position = end_position + (lengthChars * 2)
                 Exit For

@@ -128,6 +128,8 @@ Public Class UnBinaryWriter : Inherits BinaryWriter
             WriteCompact(prop.Name)
 
             Dim propSize As Integer = 0
+            ' Text with a character above 255 takes the two-byte form, whose length is negative.
+            Dim wide As Boolean = prop.Type = EPropertyType.StringProperty AndAlso prop.StringValue.Any(Function(c) AscW(c) > 255)
             Select Case prop.Type
                 Case EPropertyType.BooleanProperty
                     propSize = 0
@@ -142,7 +144,7 @@ Public Class UnBinaryWriter : Inherits BinaryWriter
                 Case EPropertyType.NameProperty
                     propSize = prop.StringValue.Length + 1
                 Case EPropertyType.StringProperty
-                    propSize = LengthOfCompact(prop.StringValue.Length + 1) + prop.StringValue.Length + 1
+                    propSize = LengthOfCompact(prop.StringValue.Length + 1) + (prop.StringValue.Length + 1) * If(wide, 2, 1)
                 Case Else
                     propSize = prop.RawValue.GetLength(0)
             End Select
@@ -175,7 +177,7 @@ Public Class UnBinaryWriter : Inherits BinaryWriter
             If prop.Type = EPropertyType.StructProperty Then WriteCompact(prop.StructName)
             Select Case propSizeType
                 Case EPropertySize.CheckNextByte : WriteByte(propSize)
-                Case EPropertySize.CheckNextWord : WriteInt16(propSize)
+                Case EPropertySize.CheckNextWord : WriteUInt16(propSize)
                 Case EPropertySize.CheckNextInt : WriteInt32(propSize)
             End Select
 
@@ -200,8 +202,15 @@ Public Class UnBinaryWriter : Inherits BinaryWriter
                 Case EPropertyType.FloatProperty : WriteSingle(prop.FloatValue)
                 Case EPropertyType.ObjectProperty, EPropertyType.ClassProperty : WriteCompact(prop.IntValue)
                 Case EPropertyType.StringProperty
-                    WriteCompact(prop.StringValue.Length + 1)
-                    WriteZString(prop.StringValue)
+                    If wide Then
+                        WriteCompact(-(prop.StringValue.Length + 1))
+                        For Each c As Char In prop.StringValue & vbNullChar
+                            WriteUInt16(AscW(c))
+                        Next
+                    Else
+                        WriteCompact(prop.StringValue.Length + 1)
+                        WriteZString(prop.StringValue)
+                    End If
                 Case EPropertyType.NameProperty : WriteZString(prop.StringValue)
                 Case Else : Write(prop.RawValue)
             End Select

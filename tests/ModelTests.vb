@@ -188,6 +188,9 @@ Public Class ModelTests
         Assert.Empty(mdl.LightMaps)
         Assert.Null(mdl.LightBits)
         Assert.Equal(1UI, mdl.Linked)
+        Dim older As Package = NewPackage()
+        SetModel(older.ExportTable(older.AddExport("Model1", "Model") - 1), mdl)
+        Assert.Equal(mdl.Points, GetModel(Reopen(older).ExportTable(0)).Points)
 
         pkg.PackageVersion = 61
         Assert.Throws(Of Exception)(Function() GetModel(obj))

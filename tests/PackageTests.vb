@@ -176,6 +176,7 @@ Public Class PackageTests
         Assert.Equal("Package'Core'", pkg.GetFullObjectName(-1, True))
         Assert.Equal("Class'Engine.Actor'", pkg.GetFullObjectName(-3, True))
         Assert.Equal("Class'Engine.Base.Obj'", pkg.GetFullObjectName(obj, True))
+        Assert.Equal("Core", pkg.GetObjectPackageName(-1))
         Assert.Equal("Engine.Inner", pkg.GetFullObjectName(1, False))
         Assert.Equal(-3, pkg.FindObjectLong("Engine.Actor"))
         Assert.Equal(deep, pkg.FindObjectLong("engine.base"))

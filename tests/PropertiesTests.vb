@@ -50,6 +50,7 @@ Public Class PropertiesTests
             AddProp(props, "Items", EPropertyType.IntegerProperty, index).IntValue = index + 1
             AddStruct(props, "Path", "Vector", Sub(w) w.WriteVector(New Vector(index, 0, 0)), index)
         Next
+        AddProp(props, "Title", EPropertyType.StringProperty).StringValue = "Ωmega €5"
         AddProp(props, "Blob", EPropertyType.ArrayProperty).RawValue = {1, 2}
         AddObject(pkg, "Holder", "Actor")
         With pkg.ExportTable(pkg.AddExport("Thing", "Actor") - 1)

@@ -71,16 +71,18 @@ Public Class ResourceTests
     End Sub
 
     ''' <summary>
-    ''' The vertex mesh layout that GetMesh reads in a version 68 package, with one triangle
-    ''' whose polygon flags are masked and unlit.
+    ''' The vertex mesh layout that GetMesh reads in a version 68 package (or, with version 61,
+    ''' an old one), with one triangle whose polygon flags are masked and unlit.
     ''' </summary>
-    Private Shared Sub WriteMesh(ByVal w As UnBinaryWriter, ByVal verts() As Integer, ByVal triangles As Integer, ByVal numVerts As Integer, ByVal numFrames As Integer)
-        w.Write(New Byte(44) {})
+    Private Shared Sub WriteMesh(ByVal w As UnBinaryWriter, ByVal verts() As Integer, ByVal triangles As Integer, ByVal numVerts As Integer, ByVal numFrames As Integer, Optional ByVal version As Short = 68)
+        ' Old meshes have a smaller bounding sphere and no Int32 before each array.
+        Dim header() As Byte = New Byte(If(version > 61, 44, 36)) {}
+        w.Write(header)
         w.WriteCompact(verts.Length)
         For Each v As Integer In verts
             w.WriteInt32(v)
         Next
-        w.WriteInt32(0)
+        If version > 61 Then w.WriteInt32(0)
         w.WriteCompact(triangles)
         For t As Integer = 1 To triangles
             w.WriteUInt16(0) : w.WriteUInt16(1) : w.WriteUInt16(2)
@@ -92,9 +94,9 @@ Public Class ResourceTests
         w.WriteCompact(0) : w.WriteCompact(0) : w.WriteInt32(0) : w.WriteInt32(0)
         w.WriteCompact(1) : w.WriteInt32(0) : w.WriteCompact(0)
         w.WriteSingle(0)
-        w.WriteInt32(0)
+        If version > 61 Then w.WriteInt32(0)
         w.WriteCompact(0)
-        w.Write(New Byte(44) {})
+        w.Write(header)
         For Each count As Integer In {0, 0, 0, 0}
             w.WriteCompact(count)
         Next
@@ -102,10 +104,12 @@ Public Class ResourceTests
         w.WriteInt32(numFrames)
     End Sub
 
-    <Fact>
-    Public Sub VertexMeshSavesItsAnimationAndDataFiles()
-        Dim pkg As Package = NewPackage()
-        AddObject(pkg, "Box", "Mesh", Sub(w) WriteMesh(w, {7, 9}, 1, 2, 1))
+    <Theory>
+    <InlineData(68)>
+    <InlineData(61)>
+    Public Sub VertexMeshSavesItsAnimationAndDataFiles(ByVal version As Integer)
+        Dim pkg As Package = NewPackage(version)
+        AddObject(pkg, "Box", "Mesh", Sub(w) WriteMesh(w, {7, 9}, 1, 2, 1, version))
 
         Dim mesh As Mesh = GetMesh(Reopen(pkg).ExportTable(0))
         Dim aniv As String = TempFile("_a.3d"), data As String = TempFile("_d.3d")
@@ -120,14 +124,17 @@ Public Class ResourceTests
         Assert.Equal(New Byte() {0, 0, 1, 0, 2, 0, 3 Or 16, 0, 10, 11, 20, 21, 30, 31, 5, 0}, d.Skip(48))
     End Sub
 
-    <Fact>
-    Public Sub LodMeshPutsEachFramesSpecialVerticesFirst()
-        Dim pkg As Package = NewPackage()
+    <Theory>
+    <InlineData(68)>
+    <InlineData(61)>
+    Public Sub LodMeshPutsEachFramesSpecialVerticesFirst(ByVal version As Integer)
+        Dim pkg As Package = NewPackage(version)
         AddObject(pkg, "Lod", "LodMesh", Sub(w)
                                               ' Two frames of one special and two model vertices.
-                                              WriteMesh(w, {100, 101, 10, 11, 20, 21}, 0, 3, 2)
+                                              WriteMesh(w, {100, 101, 10, 11, 20, 21}, 0, 3, 2, version)
                                               w.Write(New Byte(51) {})
-                                              w.WriteCompact(0) : w.WriteCompact(0) : w.WriteCompact(0)
+                                              If version >= 66 Then w.WriteCompact(0)
+                                              w.WriteCompact(0) : w.WriteCompact(0)
                                               w.WriteCompact(1)
                                               For Each i As UShort In {0, 1, 2, 0}
                                                   w.WriteUInt16(i)

@@ -1,6 +1,6 @@
 Public Class TextureTests
-    Private Shared Function MakeTexture(ByVal format As ETextureFormat, ByVal width As Integer, ByVal height As Integer, ByVal data() As Byte) As Texture
-        Dim tex As New Texture(NewPackage(), width, height, format)
+    Private Shared Function MakeTexture(ByVal format As ETextureFormat, ByVal width As Integer, ByVal height As Integer, ByVal data() As Byte, Optional ByVal version As Short = 68) As Texture
+        Dim tex As New Texture(NewPackage(version), width, height, format)
         tex.MipMaps.Add(New MipMap With {.Width = width, .Height = height, .Data = data})
         Return tex
     End Function
@@ -35,6 +35,8 @@ Public Class TextureTests
         AssertColor(136, 0, 0, 248, bmp.GetPixel(1, 0))
         AssertColor(0, 165, 0, 83, bmp.GetPixel(2, 0))
         AssertColor(255, 248, 0, 0, bmp.GetPixel(3, 3))
+        ' From version 70 on, the format codes from DXT3 up are one higher.
+        AssertColor(136, 0, 0, 248, MakeTexture(ETextureFormat.TEXF_DXT3, 4, 4, New Byte() {&H8F, 0, 0, 0, 0, 0, 0, &HF0}.Concat(RedBlue).ToArray(), 128).ToBitmap().GetPixel(1, 0))
     End Sub
 
     <Fact>
@@ -46,6 +48,7 @@ Public Class TextureTests
         Assert.Equal({255, 0, 219, 37}, Enumerable.Range(0, 4).Select(Function(x) CInt(bmp.GetPixel(x, 0).A)))
         Assert.Equal({0, 255, 51, 0}, Enumerable.Range(4, 4).Select(Function(x) CInt(bmp.GetPixel(x, 0).A)))
         AssertColor(255, 0, 0, 248, bmp.GetPixel(5, 0))
+        Assert.Equal(219, MakeTexture(ETextureFormat.TEXF_DXT5, 4, 4, eight.Concat(RedBlue).ToArray(), 128).ToBitmap().GetPixel(2, 0).A)
     End Sub
 
     <Fact>
@@ -96,6 +99,16 @@ Public Class TextureTests
         Assert.Equal(imageColors, GeneratePalette_Population(bmp).Select(Function(c) c.ToArgb()).OrderBy(Function(c) c))
         Assert.Equal(imageColors, GeneratePalette_MedianCut(bmp).Select(Function(c) c.ToArgb()).OrderBy(Function(c) c))
         Assert.Throws(Of Exception)(Function() GeneratePalette_MedianCut(New Bitmap(8, 8)))
+
+        ' 128 colours of 4 pixels, 128 of 2 and 44 of 1: exactly 256 have 2 or more.
+        Dim counts As New Bitmap(812, 1, Imaging.PixelFormat.Format24bppRgb)
+        Dim x As Integer = 0
+        For i As Integer = 0 To 299
+            For n As Integer = 1 To If(i < 128, 4, If(i < 256, 2, 1))
+                counts.SetPixel(x, 0, Color.FromArgb((i Mod 16) * 16, ((i \ 16) Mod 16) * 16, (i \ 256) * 16)) : x += 1
+            Next
+        Next
+        Assert.Equal(256, GeneratePalette_Population(counts).Distinct().Count())
     End Sub
 
     <Fact>
@@ -135,7 +148,8 @@ Public Class TextureTests
     Public Sub CompressedMipsServeWhenTheBaseHasNoData()
         ' From version 70 on, format 6 means the base mips hold no data.
         Dim pkg As Package = NewPackage(128)
-        Dim tex As New Texture(pkg, 2, 1, ETextureFormat.TEXF_DXT3)
+        Dim tex As New Texture(pkg, 2, 1, ETextureFormat.TEXF_P8)
+        tex.Props.SetProp("Format", EPropertyType.ByteProperty, ETextureFormat2k4.TEXF_NODATA)
         tex.Props.SetProp("bHasComp", EPropertyType.BooleanProperty, 1)
         tex.Props.SetProp("CompFormat", EPropertyType.ByteProperty, ETextureFormat2k4.TEXF_RGBA8)
         tex.CompMipMaps.Add(New MipMap With {.Width = 2, .Height = 1, .Data = {1, 2, 3, 4, 5, 6, 7, 8}})
