@@ -29,14 +29,15 @@ Public Class TextureTests
 
     <Fact>
     Public Sub Dxt3BlockTakesItsExplicitAlpha()
-        Dim bmp As Bitmap = MakeTexture(ETextureFormat.TEXF_DXT3, 4, 4, New Byte() {&H8F, 0, 0, 0, 0, 0, 0, &HF0}.Concat(RedBlue).ToArray()).ToBitmap()
+        Dim block() As Byte = New Byte() {&H8F, 0, 0, 0, 0, 0, 0, &HF0}.Concat(RedBlue).ToArray()
+        Dim bmp As Bitmap = MakeTexture(ETextureFormat.TEXF_DXT3, 4, 4, block).ToBitmap()
 
         AssertColor(255, 248, 0, 0, bmp.GetPixel(0, 0))
         AssertColor(136, 0, 0, 248, bmp.GetPixel(1, 0))
         AssertColor(0, 165, 0, 83, bmp.GetPixel(2, 0))
         AssertColor(255, 248, 0, 0, bmp.GetPixel(3, 3))
         ' From version 70 on, the format codes from DXT3 up are one higher.
-        AssertColor(136, 0, 0, 248, MakeTexture(ETextureFormat.TEXF_DXT3, 4, 4, New Byte() {&H8F, 0, 0, 0, 0, 0, 0, &HF0}.Concat(RedBlue).ToArray(), 128).ToBitmap().GetPixel(1, 0))
+        AssertColor(136, 0, 0, 248, MakeTexture(ETextureFormat.TEXF_DXT3, 4, 4, block, 128).ToBitmap().GetPixel(1, 0))
     End Sub
 
     <Fact>
