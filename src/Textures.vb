@@ -86,15 +86,15 @@ Public Module Textures
         Dim colorbytes(1) As UInt16
         Dim colorints As UInt32
         Dim l As PreciseColor
-        Dim rowsdone, colsdone As Integer
+        Dim lastcol, lastrow As Integer
         Dim aw, ah As Byte
         Dim w, h As Integer
 
-        rowsdone = CInt(Math.Ceiling(width / 4) - 1)
-        colsdone = CInt(Math.Ceiling(height / 4) - 1)
+        lastcol = CInt(Math.Ceiling(width / 4) - 1)
+        lastrow = CInt(Math.Ceiling(height / 4) - 1)
 
-        For row As Integer = 0 To colsdone
-            For col As Integer = 0 To rowsdone
+        For row As Integer = 0 To lastrow
+            For col As Integer = 0 To lastcol
                 colorbytes(0) = bin.R.ReadUInt16()
                 colorbytes(1) = bin.R.ReadUInt16()
                 colors(0) = Get565Color(colorbytes(0))
@@ -113,8 +113,8 @@ Public Module Textures
                     colors(3) = Color.Transparent
                 End If
                 colorints = bin.R.ReadUInt32()
-                aw = CByte(If(col >= rowsdone, (width - 1) Mod 4 + 1, 4))
-                ah = CByte(If(row >= colsdone, (height - 1) Mod 4 + 1, 4))
+                aw = CByte(If(col >= lastcol, (width - 1) Mod 4 + 1, 4))
+                ah = CByte(If(row >= lastrow, (height - 1) Mod 4 + 1, 4))
                 For h = 0 To ah - 1
                     For w = 0 To aw - 1
                         fp.SetPixel(col * 4 + w, row * 4 + h, _
@@ -142,15 +142,15 @@ Public Module Textures
         Dim colorbytes(1) As UInt16
         Dim colorints As UInt32
         Dim l As PreciseColor
-        Dim rowsdone, colsdone As Integer
+        Dim lastcol, lastrow As Integer
         Dim aw, ah As Byte
         Dim w, h As Integer
 
-        rowsdone = CInt(Math.Ceiling(width / 4) - 1)
-        colsdone = CInt(Math.Ceiling(height / 4) - 1)
+        lastcol = CInt(Math.Ceiling(width / 4) - 1)
+        lastrow = CInt(Math.Ceiling(height / 4) - 1)
 
-        For row As Integer = 0 To colsdone
-            For col As Integer = 0 To rowsdone
+        For row As Integer = 0 To lastrow
+            For col As Integer = 0 To lastcol
                 alphabits = bin.R.ReadUInt64()
                 colorbytes(0) = bin.R.ReadUInt16()
                 colorbytes(1) = bin.R.ReadUInt16()
@@ -163,8 +163,8 @@ Public Module Textures
                 l = (l * 2 + colors(0)) / 3
                 colors(3) = l
                 colorints = bin.R.ReadUInt32()
-                aw = CByte(If(col >= rowsdone, (width - 1) Mod 4 + 1, 4))
-                ah = CByte(If(row >= colsdone, (height - 1) Mod 4 + 1, 4))
+                aw = CByte(If(col >= lastcol, (width - 1) Mod 4 + 1, 4))
+                ah = CByte(If(row >= lastrow, (height - 1) Mod 4 + 1, 4))
                 Dim c As Color
                 For h = 0 To ah - 1
                     For w = 0 To aw - 1
@@ -196,15 +196,15 @@ Public Module Textures
         Dim colorbytes(1) As UInt16
         Dim colorints As UInt32
         Dim l As PreciseColor
-        Dim rowsdone, colsdone As Integer
+        Dim lastcol, lastrow As Integer
         Dim aw, ah As Byte
         Dim w, h As Integer
 
-        rowsdone = CInt(Math.Ceiling(width / 4) - 1)
-        colsdone = CInt(Math.Ceiling(height / 4) - 1)
+        lastcol = CInt(Math.Ceiling(width / 4) - 1)
+        lastrow = CInt(Math.Ceiling(height / 4) - 1)
 
-        For row As Integer = 0 To colsdone
-            For col As Integer = 0 To rowsdone
+        For row As Integer = 0 To lastrow
+            For col As Integer = 0 To lastcol
                 alphas(0) = bin.R.ReadByte()
                 alphas(1) = bin.R.ReadByte()
                 If alphas(0) > alphas(1) Then
@@ -233,8 +233,8 @@ Public Module Textures
                 colors(3) = l
                 colorints = bin.R.ReadUInt32()
 
-                aw = CByte(If(col >= rowsdone, (width - 1) Mod 4 + 1, 4))
-                ah = CByte(If(row >= colsdone, (height - 1) Mod 4 + 1, 4))
+                aw = CByte(If(col >= lastcol, (width - 1) Mod 4 + 1, 4))
+                ah = CByte(If(row >= lastrow, (height - 1) Mod 4 + 1, 4))
                 Dim c As Color
                 For h = 0 To ah - 1
                     For w = 0 To aw - 1
