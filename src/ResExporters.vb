@@ -305,8 +305,8 @@ Public Module ResExporters
         Dim Pkg As Package
 
         ' ULods Mesh
-        Dim dw_dw As Integer
-        Dim fc_fc As Integer
+        Dim ModelVertCount As Integer
+        Dim SpecialVertCount As Integer
 
         Dim Buff As BinaryBuffer
         Dim R As UnBinaryReader
@@ -379,12 +379,12 @@ Public Module ResExporters
         End If
 
         ' Triangles
-        dw_dw = R.ReadCompact()
+        FaceCount = R.ReadCompact()
         ' save faces 
 
-        ReDim Result.Tris(0 To dw_dw - 1)
+        ReDim Result.Tris(0 To FaceCount - 1)
 
-        For i = 0 To dw_dw - 1
+        For i = 0 To FaceCount - 1
             Result.Tris(i).Vert1Num = R.ReadUInt16()
             Result.Tris(i).Vert2Num = R.ReadUInt16()
             Result.Tris(i).Vert3Num = R.ReadUInt16()
@@ -504,20 +504,20 @@ Public Module ResExporters
             Faces(i).MaterialIndex = R.ReadUInt16()
         Next
 
-        dw_dw = R.ReadInt32()
-        fc_fc = R.ReadInt32()
+        ModelVertCount = R.ReadInt32()
+        SpecialVertCount = R.ReadInt32()
 
         ' save the animation
         Dim data() As Integer
         ReDim data(0 To VertCount - 1)
-        Dim offset As Integer
-        For offset = 0 To Result.NumFrames - 1
-            Dim dwdw As Integer = offset * Result.NumVerts
-            For j = 0 To fc_fc - 1        ' from fc to (fc + dw/dw)
-                data(dwdw + j) = Result.VertData(offset * fc_fc + j)
+        Dim frame As Integer
+        For frame = 0 To Result.NumFrames - 1
+            Dim FrameStart As Integer = frame * Result.NumVerts
+            For j = 0 To SpecialVertCount - 1        ' the frame's special vertices first
+                data(FrameStart + j) = Result.VertData(frame * SpecialVertCount + j)
             Next
-            For j = 0 To dw_dw - 1    ' from dwf to (dwf + dw)
-                data(dwdw + fc_fc + j) = Result.VertData(fc_fc * Result.NumFrames + offset * dw_dw + j)
+            For j = 0 To ModelVertCount - 1    ' then its model vertices
+                data(FrameStart + SpecialVertCount + j) = Result.VertData(SpecialVertCount * Result.NumFrames + frame * ModelVertCount + j)
             Next
         Next
 
@@ -548,9 +548,9 @@ Public Module ResExporters
         For i = 0 To FaceCount1 - 1
             Tmp = Translate(FaceLods(i))
 
-            Tmp.Vert1Num += fc_fc
-            Tmp.Vert2Num += fc_fc
-            Tmp.Vert3Num += fc_fc
+            Tmp.Vert1Num += SpecialVertCount
+            Tmp.Vert2Num += SpecialVertCount
+            Tmp.Vert3Num += SpecialVertCount
 
             Result.Tris(FaceCount + i) = Tmp
         Next
