@@ -68,8 +68,8 @@ Public Module Models
         ' A near-zero determinant means the texture coordinates cannot be inverted. The value is
         ' set to 1.0 only so the division below stays finite; the result is then dropped in favour
         ' of the fallback axes.
-        Dim use_farset As Boolean = Math.Abs(t12square) <= 0.00000000001
-        If (use_farset) Then
+        Dim is_degenerate As Boolean = Math.Abs(t12square) <= 0.00000000001
+        If (is_degenerate) Then
             t12square = 1.0
         End If
 
@@ -109,7 +109,7 @@ Public Module Models
                         Single.IsNaN(uvplane_t2.Z)
 
         ' Check that the result is mathematically valid.
-        Dim is_valid_uvmap As Boolean = Not (use_farset) And Not (has_nan)
+        Dim is_valid_uvmap As Boolean = Not (is_degenerate) And Not (has_nan)
         Assert(is_valid_uvmap, "")
         ' When the mapping is unusable, the origin is pt1 and both axes are the unit plane normal.
         If Not (is_valid_uvmap) Then

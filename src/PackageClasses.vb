@@ -223,7 +223,7 @@ Public Module PackageClasses
             Dim importsNumPos As Integer = 0
             Dim heritageNumPos As Integer = 0
 
-            Dim indexes(Me.ExportTable.Count - 1) As Integer
+            Dim dataOffsets(Me.ExportTable.Count - 1) As Integer
 
             writer.WriteInt32(Me.Signature)
             writer.WriteInt16(Me.PackageVersion)
@@ -259,12 +259,12 @@ Public Module PackageClasses
                 Next
             End If
 
-            Dim storages(Me.ExportTable.Count - 1) As Boolean
+            Dim moved(Me.ExportTable.Count - 1) As Boolean
 
             ' If the header now runs past where the first object's data used to start, that data
             ' cannot go back in place without overwriting the header, so it is moved to the end.
             If (Me.ExportTable.Count > 0) AndAlso ((Me.ExportTable(0).OriginalOffset <> 0) And (writer.BaseStream.Position > Me.ExportTable(0).OriginalOffset)) Then
-                storages(0) = True
+                moved(0) = True
             End If
 
             For i As Integer = 0 To Me.ExportTable.Count - 1
@@ -272,26 +272,26 @@ Public Module PackageClasses
                 ' cannot be written back in place without overwriting the next object, so they are
                 ' appended after the in-place data.
                 If (Me.ExportTable(i).OriginalOffset = 0) Or (Me.ExportTable(i).Data.Size > Me.ExportTable(i).OriginalSize) Then
-                    storages(i) = True
+                    moved(i) = True
                 End If
             Next
 
             ' Unchanged or shrunk objects are written back at their original offsets. This loop
             ' must run first so the moved objects below start where the last in-place write ended.
             For i As Integer = 0 To Me.ExportTable.Count - 1
-                If (Not storages(i)) Then
+                If (Not moved(i)) Then
                     writer.BaseStream.Position = Me.ExportTable(i).OriginalOffset
-                    indexes(i) = writer.BaseStream.Position
+                    dataOffsets(i) = writer.BaseStream.Position
 
                     writer.Write(Me.ExportTable(i).Data.ToArray())
                 End If
             Next
 
-            ' Moved objects go one after another. Their positions are recorded in indexes so the
+            ' Moved objects go one after another. Their positions are recorded in dataOffsets so the
             ' export table written later points at the new data.
             For i As Integer = 0 To Me.ExportTable.Count - 1
-                If storages(i) Then
-                    indexes(i) = writer.BaseStream.Position
+                If moved(i) Then
+                    dataOffsets(i) = writer.BaseStream.Position
                     ' Texture and Sound data hold absolute file offsets. They must be patched for
                     ' the new position before the bytes are written.
                     Me.ExportTable(i).UpdateAbsoluteOffsets(writer.BaseStream.Position)
@@ -340,7 +340,7 @@ Public Module PackageClasses
             writer.WriteInt32(pos3)
             writer.BaseStream.Position = pos3
 
-            ' The export table is written last because indexes is only complete after both data
+            ' The export table is written last because dataOffsets is only complete after both data
             ' loops. The offset is written only for non-empty data, which matches how the reader
             ' expects it.
             For i As Integer = 0 To Me.ExportTable.Count - 1
@@ -353,7 +353,7 @@ Public Module PackageClasses
                 writer.WriteInt32(Me.ExportTable(i).ObjectFlags)
                 writer.WriteCompact(Me.ExportTable(i).Data.Size)
                 If (Me.ExportTable(i).Data.Size <> 0) Then
-                    writer.WriteCompact(indexes(i))
+                    writer.WriteCompact(dataOffsets(i))
                 End If
             Next
 

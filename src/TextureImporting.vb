@@ -304,15 +304,15 @@ termSearch:
         Dim curCol, candidateCol, errorCol As Textures.PreciseColor
         Dim palIndex As Integer
         Dim directionIsForth As Boolean
-        Dim dirYMult As Integer
+        Dim dirXStep As Integer
         Dim dirXStart, dirXEnd As Integer
         For y As Integer = 0 To (h - 1)
             'Serpentine scan: alternate direction on every row
             directionIsForth = ((y And 1) = 0)
-            dirYMult = If(directionIsForth, 1, -1)
+            dirXStep = If(directionIsForth, 1, -1)
             dirXStart = If(directionIsForth, 0, (w - 1))
             dirXEnd = If(directionIsForth, (w - 1), 0)
-            For x As Integer = dirXStart To dirXEnd Step dirYMult
+            For x As Integer = dirXStart To dirXEnd Step dirXStep
                 curCol = curArr(x, y)
                 'noMaskDither check
                 If noMaskDither Then curCol.A = (fp.GetPixel(x, y).A / 255)
@@ -381,14 +381,14 @@ termSearch:
         Dim pink As Color = Color.FromArgb(255, 0, 255)
         ' An opaque pixel that is exactly magenta is nudged to blue 254, so after this pass only
         ' masked pixels are pure magenta, the key used with -pinkmask.
-        Dim hack As Color = Color.FromArgb(255, 0, 254)
+        Dim nearPink As Color = Color.FromArgb(255, 0, 254)
         inFP.Lock()
         outFP.Lock()
         For j As Integer = 0 To (bmp.Height - 1)
             For i As Integer = 0 To (bmp.Width - 1)
                 Dim col As Color = inFP.GetPixel(i, j)
                 If col = pink Then
-                    outFP.SetPixel(i, j, hack)
+                    outFP.SetPixel(i, j, nearPink)
                 ElseIf col.A < 128 Then
                     outFP.SetPixel(i, j, pink)
                 Else
