@@ -2,7 +2,7 @@ Imports System.Drawing
 Imports System.Drawing.Imaging
 Imports System.IO
 Imports System.Runtime.InteropServices
-Imports PackageClasses
+Imports UPLib.PackageClasses
 
 Public Module ResExporters
 

@@ -1,4 +1,4 @@
-Imports PackageClasses
+Imports UPLib.PackageClasses
 
 Public Class T3DExporter
   Public Package As Package
