@@ -88,13 +88,8 @@ Public Module Models
         uvplane_t2 *= texture_height
 
         ' Compute the normal vector and UV coordinate
-        Dim row1 As Vector = pt1 - pt0
-        Dim row2 As Vector = pt2 - pt0
-        Dim normal_vector As Vector = Vector.Cross(row1, row2)
+        Dim normal_vector As Vector = Vector.Cross(p, q)
         normal_vector = normal_vector.Normalized()
-        Dim normal_vectorX As Double = normal_vector.X
-        Dim normal_vectorY As Double = normal_vector.Y
-        Dim normal_vectorZ As Double = normal_vector.Z
 
         ' The result should be finite or NaN. Any infinity indicates
         ' numerical problems.
@@ -131,12 +126,12 @@ Public Module Models
             textureV.Y = -(uvplane_t2.Y)
             textureV.Z = -(uvplane_t2.Z)
         Else
-            textureU.X = normal_vectorX
-            textureU.Y = normal_vectorY
-            textureU.Z = normal_vectorZ
-            textureV.X = normal_vectorX
-            textureV.Y = normal_vectorY
-            textureV.Z = normal_vectorZ
+            textureU.X = normal_vector.X
+            textureU.Y = normal_vector.Y
+            textureU.Z = normal_vector.Z
+            textureV.X = normal_vector.X
+            textureV.Y = normal_vector.Y
+            textureV.Z = normal_vector.Z
         End If
     End Sub
 

@@ -868,7 +868,7 @@ Public Module PackageClasses
 
                 Case "Sound"
                     If Me.Pkg.PackageVersion >= 63 Then
-                        Dim Props As Properties = Me.GetProperties
+                        Me.GetProperties()
                         'skip always zero
                         Me.Data.R.ReadCompact()
 

@@ -38,8 +38,6 @@ Public Module ResExporters
         obj.Data.Position = 0
         obj.SkipStack()
         Properties = obj.GetProperties()
-        PaletteIndex = -1
-        Format = 0
         ' Get information from object properties
         PaletteIndex = Properties.GetInt("Palette", 0)
         Format = Properties.GetInt("Format", 0)

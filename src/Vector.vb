@@ -77,12 +77,12 @@ Public Structure Vector
     ''' A zero vector has length 0, so every component becomes NaN.
     ''' </summary>
     Public Function Normalized() As Vector
-        Dim len As Double = Math.Sqrt(CType(X * X + Y * Y + Z * Z, Double))
+        Dim len As Double = Math.Sqrt(X * X + Y * Y + Z * Z)
         Return New Vector(CType(X / len, Single), CType(Y / len, Single), CType(Z / len, Single))
     End Function
     Public ReadOnly Property Length() As Single
         Get
-            Return CType(Math.Sqrt(CType(X * X + Y * Y + Z * Z, Double)), Single)
+            Return CType(Math.Sqrt(X * X + Y * Y + Z * Z), Single)
         End Get
     End Property
 End Structure
