@@ -797,15 +797,15 @@ Public Module Models
     End Function
 
     Public Sub SetModel(ByVal obj As ExportTableItem, ByVal mdl As Model)
-        ' Clears the single bit &H02000000 and keeps every other flag.
-        obj.ObjectFlags = obj.ObjectFlags And &HFDFFFFFF
+        ' Clears RF_HasStack and keeps every other flag.
+        obj.ObjectFlags = obj.ObjectFlags And Not EObjectFlags.RF_HasStack
         obj.Data.Clear()
         Dim W As UnBinaryWriter = obj.Data.W
 
         W.BaseStream.Position = 0
         ' This name index takes the place of the property block that GetModel reads with
         ' ReadProperties.
-        obj.Data.W.WriteCompact(obj.Pkg.AddName("None"))
+        W.WriteCompact(obj.Pkg.AddName("None"))
 
         W.WriteVector(mdl.PrimitiveBoundingBox.Min)
         W.WriteVector(mdl.PrimitiveBoundingBox.Max)
